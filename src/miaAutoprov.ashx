@@ -1,0 +1,1 @@
+<%@ WebHandler Language="VB" CodeBehind="miaAutoprov.ashx.vb" Class="miaAutoprov" %>
